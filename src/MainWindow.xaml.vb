@@ -61,7 +61,7 @@ Partial Public Class MainWindow
                 oComm.BaudRate = 19200
                 oComm.Port = Port
                 Try
-                    oComm.OpenPort()
+                    If oComm.OpenPort() = False Then Message("Unable to open : " & Port) : ControllerFound = False
                 Catch ex As Exception
                     Message("Unable to open : " & Port)
                     ControllerFound = False
