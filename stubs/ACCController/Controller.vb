@@ -40,11 +40,7 @@ Public Class Controller
     Public Sub Run()
         Dim Frame() As Byte = ReadFrame()
         Do While Frame IsNot Nothing
-            Dim CheckSum As Integer = 0
-            For i = 0 To UBound(Frame) - 1
-                CheckSum = CheckSum + Frame(i)
-            Next
-            If CheckSum Mod 256 <> Frame(UBound(Frame)) Then
+            If CheckSum(Frame) <> Frame(UBound(Frame)) Then
                 SendStatus(INVALID_CHECKSUM)
             ElseIf (Frame(1) And &HF0) <> ACK_ID Then
                 ' - Acknowledge, then answer with the command's status
@@ -93,20 +89,25 @@ Public Class Controller
         SeqNo = (SeqNo + 1) Mod 16
     End Sub
 
-    ' Length, type and sequence, the rest, then the checksum of the bytes before it
+    ' Length, type and sequence, the rest, then the checksum
     Private Sub Send(ByVal TypeAndSeq As Byte, ByVal Rest() As Byte)
         Dim Frame(Rest.Length + 2) As Byte
         Frame(0) = Frame.Length
         Frame(1) = TypeAndSeq
         Rest.CopyTo(Frame, 2)
-        Dim CheckSum As Integer = 0
-        For i = 0 To UBound(Frame) - 1
-            CheckSum = CheckSum + Frame(i)
-        Next
-        Frame(UBound(Frame)) = CheckSum Mod 256
+        Frame(UBound(Frame)) = CheckSum(Frame)
         Output.Write(Frame, 0, Frame.Length)
         Output.Flush()
     End Sub
+
+    ' The sum of the bytes before the last, mod 256
+    Private Function CheckSum(ByVal Frame() As Byte) As Byte
+        Dim Sum As Integer = 0
+        For i = 0 To UBound(Frame) - 1
+            Sum = Sum + Frame(i)
+        Next
+        Return Sum Mod 256
+    End Function
 
     ' The frame's bytes, its first byte giving their count; Nothing once the port has closed
     Private Function ReadFrame() As Byte()
