@@ -72,12 +72,13 @@ Errhandler:
             Dim name As String
             For Each name In reg.GetValueNames()
                 If name.Contains("\Device\VCP") Then
-                    Dim Port As String = My.Computer.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM").GetValue(name).ToString
+                    Dim Port As String = reg.GetValue(name).ToString
                     ComPorts.Add(Port)
 
                 End If
 
             Next
+            reg.Close()
         Catch ex As Exception
 
         Finally

@@ -106,7 +106,7 @@ NxtC:
             ' UBound gives the highest index, one less than the byte count.
             BytesToDownload = UBound(BinBuffer)
             ' - Determine buffer size
-            max_address = UBound(BinBuffer)
+            max_address = UBound(BinBuffer) + 1
         Catch ex As Exception
             ExHandler.HandleException(ex)
         End Try
@@ -138,6 +138,7 @@ NxtC:
             If oComm.PrepareDownload() = False Then
                 ' - Display some sort of message
                 Message("Unable to start update download")
+                oComm.ClosePort()
                 Exit Sub
             End If
 
@@ -151,6 +152,7 @@ NxtC:
                 Message("Firmware Erase operation failure - unable to continue")
                 ConfigureInterface(CURRENTSTATUS.NOT_IN_UPDATE)
                 Me.UpdateProgress.Value = 0
+                oComm.ClosePort()
                 Exit Sub
             End If
 
@@ -166,6 +168,7 @@ NxtC:
                     Message("Firmware download operation canceled- unit state unknown.")
                     ConfigureInterface(CURRENTSTATUS.NOT_IN_UPDATE)
                     UpdateProgress.Value = 0
+                    oComm.ClosePort()
                     Exit Sub
                 End If
 
@@ -209,6 +212,7 @@ NxtC:
                     Message("Firmware write operation failed.")
                     ConfigureInterface(CURRENTSTATUS.NOT_IN_UPDATE)
                     UpdateProgress.Value = 0
+                    oComm.ClosePort()
                     Exit Sub
                 End If
 
@@ -231,9 +235,7 @@ NxtC:
             UpdateProgress.Value = 0
             ConfigureInterface(CURRENTSTATUS.NOT_IN_UPDATE)
             ExHandler.HandleException(ex)
-            ' After the handler has reported it, the error is raised again and leaves this click
-            ' handler.
-            Err.Raise(Err.Number, Err.Source, Err.Description)
+            oComm.ClosePort()
         End Try
     End Sub
 

@@ -346,20 +346,22 @@ Friend Class TComm
                If Not (Send()) Then
                   RaiseEvent Message("Retry of previous command failed")
                   WaitForResponse = False
+                  Me.RetryCount = 0
+                  Me.ReceiveTimer.Enabled = False
                   Exit Function
                End If
             End If
             If Me.DataReceived Then
                ' Success needs both the acknowledgement and the controller's status command, with
-               ' no error. An error status does not end the wait. It clears DataReceived, and the
-               ' command is resent on each timeout until the retry limit.
+               ' no error. An error status does not end the wait: the command is resent on each
+               ' timeout until the retry limit. DataReceived is cleared before the flags are read,
+               ' so a frame that arrives meanwhile sets it again and is checked on the next pass.
+               Me.DataReceived = False
                If (Me.ACKReceived And Me.CMDReceived) And Not Me.CommandError Then
                   WaitForResponse = True
                   Me.RetryCount = 0
                   Me.ReceiveTimer.Enabled = False
                   Exit Function
-               Else
-                  Me.DataReceived = False
                End If
                ' Reset for the next round
             End If
@@ -481,6 +483,7 @@ Friend Class TComm
          If Not (Me.Send()) Then
             RaiseEvent Message("Bootloader Prepare to Download Failed: - " & ErrMsg)
             PrepareDownload = False
+            Me.IsPreparing = False
             Exit Function
          End If
 
@@ -496,6 +499,7 @@ Friend Class TComm
       Catch e As Exception
          Me.ExHandler.HandleException(e, False, "")
          PrepareDownload = False
+         Me.IsPreparing = False
       End Try
    End Function
 
