@@ -157,7 +157,7 @@ NxtC:
             End If
 
             ' Image bytes below &H8 are never sent.
-            download_address = &H8
+            download_address = LOWEST_APP_ADDRESS
             download_bytes = 0
             UpdateProgress.Maximum = 100
             Do While download_address < max_address
@@ -173,8 +173,8 @@ NxtC:
                 End If
 
                 ' - Skip bootloader code
-                If download_address = &HC000 Then
-                    download_address = &H10000
+                If download_address = BOOT_START_ADDRESS Then
+                    download_address = HIGH_APP_BLOCK
                 End If
 
                 last_download_address = download_address
@@ -187,11 +187,11 @@ NxtC:
                 Next i
                 ' - Copy the next bytes into the (data) portion of the buffer
                 i = 4
-                ' Stopping at 49152 (&HC000) keeps a block from crossing into the skipped range;
+                ' Stopping at BOOT_START_ADDRESS keeps a block from crossing into the skipped range;
                 ' e.g. a block starting at &HBF80 carries only 128 bytes, and the next pass jumps
                 ' to &H10000.
                 Do While i <= UBound(Buffer) And download_address < max_address And _
-                        download_address <> 49152
+                        download_address <> BOOT_START_ADDRESS
                     Buffer(i) = BinBuffer(download_address)
                     i = i + 1
                     download_address = download_address + 1
