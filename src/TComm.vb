@@ -201,14 +201,14 @@ Friend Class TComm
    Private Sub ComPort_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles ComPort.DataReceived
       Try
          While Me.ComPort.BytesToRead > 0
-            Dim RcvByte(RECEIVE_BUFFER_SIZE) As Byte
+            Dim RcvBytes(RECEIVE_BUFFER_SIZE) As Byte
             Dim i As Integer
             ' With ReceivedBytesThreshold at 1, this event can fire with only part of a frame.
             ' ReceiveByte keeps the frame state between calls.
-            Dim NoData As Integer = Me.ComPort.Read(RcvByte, 0, Me.ComPort.BytesToRead)
-            If NoData > 0 Then
-               For i = 0 To (NoData - 1)
-                  Me.ReceiveByte(RcvByte(i))
+            Dim BytesRead As Integer = Me.ComPort.Read(RcvBytes, 0, Me.ComPort.BytesToRead)
+            If BytesRead > 0 Then
+               For i = 0 To (BytesRead - 1)
+                  Me.ReceiveByte(RcvBytes(i))
                Next
                Me.DataReceived = True
             End If
