@@ -291,7 +291,7 @@ Friend Class TComm
                   ' Copies DataLen + 1 bytes from index 2, so the checksum byte lands in the last
                   ' copied slot. CmdBuffer has one entry per frame byte, which leaves room.
                   For i = 0 To DataLen
-                     CmdBuffer(i) = Me.RcvBuffer(i + 2)
+                     CmdBuffer(i) = Me.RcvBuffer(i + COMMAND_BYTE)
                   Next
                   Me.ProcessCommand(CmdBuffer, DataLen)
                End If
@@ -300,7 +300,7 @@ Friend Class TComm
                ' Later retransmissions are compared against this sequence number.
                Me.RxSeqNo = SequenceNumber
                For i = 0 To DataLen
-                  CmdBuffer(i) = Me.RcvBuffer(i + 2)
+                  CmdBuffer(i) = Me.RcvBuffer(i + COMMAND_BYTE)
                Next
                Me.ProcessCommand(CmdBuffer, DataLen)
                SendAcknowledgement(SequenceNumber)
@@ -437,19 +437,19 @@ Friend Class TComm
          ReDim CmdBuffer(CmdTotalLen)
 
          ' Build preamble
-         CmdBuffer(0) = CmdTotalLen + 1
-         CmdBuffer(1) = SERIAL_PROTOCOL_VALUES.CMD_ID + Me.SeqNo
+         CmdBuffer(SIZE_BYTE) = CmdTotalLen + 1
+         CmdBuffer(COMMAND_TYPE) = SERIAL_PROTOCOL_VALUES.CMD_ID + Me.SeqNo
          ' Sequence numbers wrap from 15 to 0 to fit the low nibble of byte 1.
          SeqNo = IIf(SeqNo = 15, 0, SeqNo + 1)
-         CmdBuffer(2) = CommandID
+         CmdBuffer(COMMAND_BYTE) = CommandID
 
          ' Now copy the data portion of the message
-         CheckSum = CShort(CmdBuffer(0)) + CmdBuffer(1) + CmdBuffer(2)
+         CheckSum = CShort(CmdBuffer(SIZE_BYTE)) + CmdBuffer(COMMAND_TYPE) + CmdBuffer(COMMAND_BYTE)
          ' The checksum is the sum of all preceding bytes modulo 256. Erase with sequence 0 is 05
          ' A0 02 00, which sums to 0xA7, and that becomes the last byte.
          If Not NoData Then
             For i = 0 To UBound(data)
-               CmdBuffer(i + 2 + 1) = data(i)
+               CmdBuffer(i + COMMAND_BYTE + 1) = data(i)
                CheckSum = CheckSum + data(i)
             Next i
          End If
