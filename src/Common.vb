@@ -51,8 +51,8 @@ Module Common
     Public Function ExtAddress(ByRef dr As THex32DataRecord) As Integer
         On Error GoTo Errhandler
         ' - Generate an extended address from a Hex32DataRecord
-        ExtAddress = CInt((CDbl(dr.OffsetHigh) * CDbl(16777216)) + _
-                    (CDbl(dr.OffsetLow) * CDbl(65536)) + CDbl(dr.AddressHigh) * 256 + _
+        ExtAddress = CInt((CDbl(dr.OffsetHigh) * 16777216) + _
+                    (CDbl(dr.OffsetLow) * 65536) + CDbl(dr.AddressHigh) * 256 + _
                     CDbl(dr.AddressLow))
         Exit Function
 Errhandler:
@@ -72,8 +72,7 @@ Errhandler:
             Dim name As String
             For Each name In reg.GetValueNames()
                 If name.Contains("\Device\VCP") Then
-                    Dim Port As String = reg.GetValue(name).ToString
-                    ComPorts.Add(Port)
+                    ComPorts.Add(reg.GetValue(name).ToString)
 
                 End If
 

@@ -123,10 +123,8 @@ NxtC:
 
         Try
             ' - Open port, put the controller into programming mode
-            Dim successful As Boolean
             Try
-                successful = Me.oComm.OpenPort
-                If successful = False Then
+                If Me.oComm.OpenPort = False Then
                     Message("Unable to open port")
                     Exit Sub
                 End If
